@@ -64,6 +64,7 @@ Module MainTweet
 
 
     Sub Main(ByVal Args() As String)
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Dim ArgsCommand() As String
         ' Console input is decoded as Shift_JIS so that Japanese typed at the console reads
         ' correctly.
@@ -231,6 +232,13 @@ Module MainTweet
                         Console.WriteLine("メッセージの内容は140文字以内にしてください。")
                     End If
                 End If
+            Case TWITTER_POST_LIST
+                If ArgsCommand.Length < 3 Then
+                    Console.WriteLine("引数の指定が間違っています。ヘルプで確認してください。")
+                    Threading.Thread.Sleep(1000)
+                Else
+                    PostList(ArgsCommand(1), ArgsCommand(2))
+                End If
             Case TWITTER_RECEIPT_DIRECT_MESSAGE
                 ReadDirectMessage()
             Case TWITTER_SEND_DIRECT_MESSAGE
@@ -303,6 +311,7 @@ Module MainTweet
         Console.WriteLine("{0} 自分が作成したリスト名一覧を読みだします。" + vbNewLine, TWITTER_LIST)
         Console.WriteLine("{0} [リスト名] 指定したリスト名に登録しているユーザのつぶやきをを一件ずつ読みだします。" + vbNewLine, TWITTER_READ_LIST)
         Console.WriteLine("{0} [リスト名] 指定したリスト名に登録しているユーザのつぶやき最新200件を一気に読みだします。" + vbNewLine, TWITTER_READ_ALL_LIST)
+        Console.WriteLine("{0} [ユーザ名] [リスト名] 指定したユーザを指定したリスト名に登録します。" + vbNewLine, TWITTER_POST_LIST)
         Console.WriteLine("[その他機能]")
         Console.WriteLine("{0} ユーザを変更することができます。" + vbNewLine, TWITTER_CHANGE_PASSWORD)
         Console.WriteLine("{0} 現在、設定されているユーザを確認することができます。" + vbNewLine, TWITTER_READ_USERNAME)
@@ -324,7 +333,7 @@ Module MainTweet
             Console.Write("暗証番号:")
             Threading.Thread.Sleep(1000)
             ' Process.Start with a URL opens it in the default browser.
-            System.Diagnostics.Process.Start(auth.GetAuthorizeUrl())
+            System.Diagnostics.Process.Start(New ProcessStartInfo(auth.GetAuthorizeUrl()) With {.UseShellExecute = True})
             pin = Console.ReadLine.Trim()
             auth.GetAccessToken(pin)
             My.Settings.AccessToken = auth.AccessToken
@@ -1469,7 +1478,7 @@ Module MainTweet
         For i = 0 To m.Count - 1
             ' Each matched URL is handed to Process.Start separately, so every link opens in its
             ' own browser tab or window.
-            Process.Start(m(i).Value.ToString)
+            Process.Start(New ProcessStartInfo(m(i).Value.ToString) With {.UseShellExecute = True})
         Next
     End Sub
 
