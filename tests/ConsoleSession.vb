@@ -69,13 +69,14 @@ Public Class ConsoleSession
     End Sub
 
     ''' <summary>
-    ''' Waits for text to appear after what the last wait found, and returns all output so far.
+    ''' Waits for text to appear after what the last wait found (anywhere, with fromStart), and
+    ''' returns all output so far.
     ''' </summary>
-    Public Function WaitFor(ByVal text As String) As String
+    Public Function WaitFor(ByVal text As String, Optional ByVal fromStart As Boolean = False) As String
         Dim deadline = DateTime.Now.AddSeconds(20)
         Do
             SyncLock Output
-                Dim found = Output.ToString().IndexOf(text, Mark, StringComparison.Ordinal)
+                Dim found = Output.ToString().IndexOf(text, If(fromStart, 0, Mark), StringComparison.Ordinal)
                 If found >= 0 Then
                     Mark = found + text.Length
                     Return Output.ToString()

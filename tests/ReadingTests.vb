@@ -138,8 +138,9 @@ Public Class ReadingTests
             session.Start("/r")
             session.WaitFor("example.com/b")
             session.Type("L")
-            session.WaitFor("[ブラウザ] http://example.com/a")
-            session.WaitFor("[ブラウザ] http://example.com/b")
+            ' Each link opens in its own browser process, so they may print in either order.
+            session.WaitFor("[ブラウザ] http://example.com/a", fromStart:=True)
+            session.WaitFor("[ブラウザ] http://example.com/b", fromStart:=True)
             session.Type(ConsoleSession.ESC)
             session.Finish()
         End Using
