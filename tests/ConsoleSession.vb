@@ -111,6 +111,21 @@ Public Class ConsoleSession
         Return Finish()
     End Function
 
+    ''' <summary>
+    ''' Runs a one-by-one reader: waits for each post in turn, ↓ between them, then Esc; returns
+    ''' all output.
+    ''' </summary>
+    Public Function ReadOneByOne(ByVal command As String, ParamArray shown() As String) As String
+        Start(command.Split(" "c))
+        WaitFor(shown(0))
+        For Each post In shown.Skip(1)
+            Type(DOWN)
+            WaitFor(post)
+        Next
+        Type(ESC)
+        Return Finish()
+    End Function
+
     Public Function Statuses() As IEnumerable(Of JToken)
         Return Server.Data("statuses").ToList()
     End Function

@@ -2,21 +2,10 @@
 ''' The timeline readers, one by one and at once, and the keys of the one-by-one reader.
 ''' </summary>
 Public Class ReadingTests
-    Private Shared Function ReadOneByOne(ByVal session As ConsoleSession, ByVal command As String, ParamArray shown() As String) As String
-        session.Start(command.Split(" "c))
-        session.WaitFor(shown(0))
-        For Each post In shown.Skip(1)
-            session.Type(ConsoleSession.DOWN)
-            session.WaitFor(post)
-        Next
-        session.Type(ConsoleSession.ESC)
-        Return session.Finish()
-    End Function
-
     <Fact>
     Public Sub Home_OneByOne_NewestFirstUntilEsc()
         Using session As New ConsoleSession(ConsoleSession.NewData("bob: first post", "carol: second post", "bob: third post"))
-            Dim output = ReadOneByOne(session, "/r", "bob:2026年12月14日(Mon)10時2分" + vbCrLf + "third post", "second post")
+            Dim output = session.ReadOneByOne("/r", "bob:2026年12月14日(Mon)10時2分" + vbCrLf + "third post", "second post")
             Assert.DoesNotContain("first post", output)
         End Using
     End Sub
@@ -60,8 +49,8 @@ Public Class ReadingTests
     <Fact>
     Public Sub User_OneByOne_ThatUsersPostsOrMine()
         Using session As New ConsoleSession(ConsoleSession.NewData("bob: b one", "carol: c one", "bob: b two", "alice: a one"))
-            Assert.DoesNotContain("c one", ReadOneByOne(session, "/ru bob", "b two", "b one"))
-            Assert.Contains("alice:", ReadOneByOne(session, "/ru", "a one"))
+            Assert.DoesNotContain("c one", session.ReadOneByOne("/ru bob", "b two", "b one"))
+            Assert.Contains("alice:", session.ReadOneByOne("/ru", "a one"))
         End Using
     End Sub
 
@@ -77,7 +66,7 @@ Public Class ReadingTests
     <Fact>
     Public Sub Mentions_OneByOne()
         Using session As New ConsoleSession(ConsoleSession.NewData("bob: hi @alice", "carol: no mention"))
-            Assert.DoesNotContain("no mention", ReadOneByOne(session, "/rm", "hi @alice"))
+            Assert.DoesNotContain("no mention", session.ReadOneByOne("/rm", "hi @alice"))
         End Using
     End Sub
 
@@ -95,7 +84,7 @@ Public Class ReadingTests
         Dim data = ConsoleSession.NewData("alice: worth sharing", "alice: plain one", "bob: RT @alice: worth sharing")
         data("statuses")(2)("retweeted_status_id_str") = "1"
         Using session As New ConsoleSession(data)
-            Dim output = ReadOneByOne(session, "/rto", "alice:2026年12月14日(Mon)10時0分" + vbCrLf + "worth sharing")
+            Dim output = session.ReadOneByOne("/rto", "alice:2026年12月14日(Mon)10時0分" + vbCrLf + "worth sharing")
             Assert.DoesNotContain("plain one", output)
         End Using
     End Sub

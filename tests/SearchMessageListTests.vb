@@ -15,10 +15,7 @@ Public Class SearchMessageListTests
     <Fact>
     Public Sub Search_OneByOne_EveryWordMustMatch()
         Using session As New ConsoleSession(ConsoleSession.NewData("bob: red apple pie", "carol: green apple", "bob: red car", "carol: red apple juice"))
-            session.Start("/s", "red", "apple")
-            session.WaitFor("red apple juice")
-            session.Type(ConsoleSession.ESC)
-            Dim output = session.Finish()
+            Dim output = session.ReadOneByOne("/s red apple", "red apple juice")
             Assert.DoesNotContain("green apple", output)
             Assert.DoesNotContain("red car", output)
         End Using
@@ -61,20 +58,14 @@ Public Class SearchMessageListTests
     <Fact>
     Public Sub ReceivedMessages_ShowTheSender()
         Using session As New ConsoleSession(WithMessagesAndLists())
-            session.Start("/rdm")
-            Assert.DoesNotContain("to carol", session.WaitFor("bob:2026年12月14日(Mon)18時0分" + vbCrLf + "from bob"))
-            session.Type(ConsoleSession.ESC)
-            session.Finish()
+            Assert.DoesNotContain("to carol", session.ReadOneByOne("/rdm", "bob:2026年12月14日(Mon)18時0分" + vbCrLf + "from bob"))
         End Using
     End Sub
 
     <Fact>
     Public Sub SentMessages_ShowTheRecipient()
         Using session As New ConsoleSession(WithMessagesAndLists())
-            session.Start("/sdm")
-            Assert.DoesNotContain("from bob", session.WaitFor("carol:2026年12月14日(Mon)18時5分" + vbCrLf + "to carol"))
-            session.Type(ConsoleSession.ESC)
-            session.Finish()
+            Assert.DoesNotContain("from bob", session.ReadOneByOne("/sdm", "carol:2026年12月14日(Mon)18時5分" + vbCrLf + "to carol"))
         End Using
     End Sub
 
@@ -90,12 +81,7 @@ Public Class SearchMessageListTests
     <Fact>
     Public Sub ListTimeline_OneByOne_MembersPostsOnly()
         Using session As New ConsoleSession(WithMessagesAndLists())
-            session.Start("/rli", "friends")
-            session.WaitFor("c post")
-            session.Type(ConsoleSession.DOWN)
-            Assert.DoesNotContain("a post", session.WaitFor("b post"))
-            session.Type(ConsoleSession.ESC)
-            session.Finish()
+            Assert.DoesNotContain("a post", session.ReadOneByOne("/rli friends", "c post", "b post"))
         End Using
     End Sub
 
