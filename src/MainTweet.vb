@@ -51,7 +51,7 @@ Module MainTweet
     Private Const MAX_TWEET_COUNT As Integer = 140                                  'つぶやけるTweetの最大文字数です。
     Private Const TWITTER_READ_PAGE_LIMIT As Integer = 160
     ''' <summary>
-    ''' Used as the page size for the retweets-of-me reader.
+    ''' Used as the page size for the retweets-of-me reader and /sa.
     ''' </summary>
     Private Const TWITTER_READ_SEARCH_PAGE_LIMIT As Integer = 100
     ''' <summary>
@@ -201,7 +201,7 @@ Module MainTweet
                 If File.Exists(TweetContext) Then
                     PostTweetByALLTextFile(TweetContext)
                 Else
-                    TweetContext = String.Join(" ", ArgsCommand, 2, ArgsCommand.Length - 2)
+                    TweetContext = If(ArgsCommand.Length > 2, String.Join(" ", ArgsCommand, 2, ArgsCommand.Length - 2), "")
                     If (File.Exists(TweetContext)) Then
                         If IsNumeric(ArgsCommand(1)) Then
                             ' A numeric 0 reaches PostTweetByTextFile as 0 and so picks a random
@@ -394,8 +394,9 @@ Module MainTweet
         ' Random.Next(n) yields 0 to n-1. The row is drawn before the branch but is only used when
         ' SelectRow is 0.
         RandRow = rand.Next(TweetText.Length)
-        ' SelectRow counts from 1, so a value equal to the line count selects the last line.
-        If SelectRow > TweetText.Length Then
+        ' SelectRow counts from 1, so a value equal to the line count selects the last line. An
+        ' empty file has no line to pick, not even at random.
+        If SelectRow > TweetText.Length Or TweetText.Length = 0 Then
             Console.WriteLine("行数の指定がテキストファイルの行数を超えています。")
             Threading.Thread.Sleep(1000)
             Exit Sub
@@ -552,11 +553,11 @@ Module MainTweet
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
-                        ' The id of the last post shown becomes max_id, so the next request asks
-                        ' for posts at or below it.
-                        getDic("max_id") = id_str(JsonJToken.Count - 1)
+                        ' max_id keeps the id itself, so one below the last post shown starts the
+                        ' next page.
+                        getDic("max_id") = CStr(CLng(id_str(JsonJToken.Count - 1)) - 1)
                     Else
-                        getDic.Add("max_id", id_str(JsonJToken.Count - 1))
+                        getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.Count - 1)) - 1))
                     End If
                 End If
             Loop
@@ -607,9 +608,9 @@ Module MainTweet
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
-                        getDic("max_id") = id_str(JsonJToken.Count - 1)
+                        getDic("max_id") = CStr(CLng(id_str(JsonJToken.Count - 1)) - 1)
                     Else
-                        getDic.Add("max_id", id_str(JsonJToken.Count - 1))
+                        getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.Count - 1)) - 1))
                     End If
                 End If
             Loop
@@ -654,9 +655,9 @@ Module MainTweet
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
-                        getDic("max_id") = id_str(JsonJToken.Count - 1)
+                        getDic("max_id") = CStr(CLng(id_str(JsonJToken.Count - 1)) - 1)
                     Else
-                        getDic.Add("max_id", id_str(JsonJToken.Count - 1))
+                        getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.Count - 1)) - 1))
                     End If
                 End If
             Loop
@@ -702,9 +703,9 @@ Module MainTweet
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
-                        getDic("max_id") = id_str(JsonJToken.Count - 1)
+                        getDic("max_id") = CStr(CLng(id_str(JsonJToken.Count - 1)) - 1)
                     Else
-                        getDic.Add("max_id", id_str(JsonJToken.Count - 1))
+                        getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.Count - 1)) - 1))
                     End If
                 End If
             Loop
@@ -760,11 +761,12 @@ Module MainTweet
             text(i) = ltgtEncode(text(i))
             Console.WriteLine(user_id(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
             Console.WriteLine(text(i) + vbNewLine)
-            Do While i < JsonJToken.Count - 1
+            Do While i < JsonJToken.Count
                 cKey = Console.ReadKey(True)
 
                 Select Case cKey.Key
                     Case ConsoleKey.DownArrow
+                        If i = JsonJToken.Count - 1 Then Exit Do
                         i += 1
                         dtime = TweetTimeParseExact(created_at(i))
                         text(i) = ltgtEncode(text(i))
@@ -839,12 +841,13 @@ Module MainTweet
                 text(i) = ltgtEncode(text(i))
                 Console.WriteLine(user_id(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                 Console.WriteLine(text(i) + vbNewLine)
-                ' Keys are read only while a later post remains on this page. Once the last post
-                ' is shown, the loop ends and the next page is fetched without waiting for a key.
-                While i < JsonJToken.SelectToken("statuses").Count - 1
+                ' Keys are read until the user steps past the last post on this page; the next
+                ' page is fetched only then.
+                While i < JsonJToken.SelectToken("statuses").Count
                     cKey = Console.ReadKey(True)
                     Select Case cKey.Key
                         Case ConsoleKey.DownArrow
+                            If i = JsonJToken.SelectToken("statuses").Count - 1 Then Exit While
                             i += 1
                             dtime = TweetTimeParseExact(created_at(i))
                             text(i) = ltgtEncode(text(i))
@@ -859,9 +862,9 @@ Module MainTweet
                     End Select
                 End While
                 If getDic.ContainsKey("max_id") Then
-                    getDic("max_id") = id_str(JsonJToken.SelectToken("statuses").Count - 1)
+                    getDic("max_id") = CStr(CLng(id_str(JsonJToken.SelectToken("statuses").Count - 1)) - 1)
                 Else
-                    getDic.Add("max_id", id_str(JsonJToken.SelectToken("statuses").Count - 1))
+                    getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.SelectToken("statuses").Count - 1)) - 1))
                 End If
             Loop
             Return True
@@ -991,8 +994,7 @@ Module MainTweet
         Dim dtime As Date
         Try
             getDic.Add("q", auth.UrlEncode(KeyWord))
-            ' No count is sent, so the number of results is whatever the search service returns by
-            ' default.
+            getDic.Add("count", TWITTER_READ_SEARCH_PAGE_LIMIT)
             JsonString = auth.TweetGet("https://api.twitter.com/1.1/search/tweets.json", getDic)
             JsonJToken = JToken.Parse(JsonString)
 
@@ -1082,10 +1084,10 @@ Module MainTweet
 
             For i = 0 To JsonJToken.Count - 1
                 ' The match is on the list's name. If no list matches, list_id is never added. If
-                ' two entries match, the second Add throws ArgumentException, which the
-                ' WebException handler does not catch.
+                ' two entries match, the first one is read.
                 If ListName = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].name")) Then
                     getDic.Add("list_id", auth.UrlEncode(CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))))
+                    Exit For
                 End If
             Next
 
@@ -1108,9 +1110,9 @@ Module MainTweet
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
-                        getDic("max_id") = id_str(JsonJToken.Count - 1)
+                        getDic("max_id") = CStr(CLng(id_str(JsonJToken.Count - 1)) - 1)
                     Else
-                        getDic.Add("max_id", id_str(JsonJToken.Count - 1))
+                        getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.Count - 1)) - 1))
                     End If
                 End If
             Loop
@@ -1146,6 +1148,7 @@ Module MainTweet
             For i = 0 To JsonJToken.Count - 1
                 If ListName = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].name")) Then
                     getDic.Add("list_id", auth.UrlEncode(CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))))
+                    Exit For
                 End If
             Next
             Console.WriteLine("しばらくお待ちください…" + vbNewLine)
@@ -1232,9 +1235,9 @@ Module MainTweet
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
-                        getDic("max_id") = id_str(JsonJToken.Count - 1)
+                        getDic("max_id") = CStr(CLng(id_str(JsonJToken.Count - 1)) - 1)
                     Else
-                        getDic.Add("max_id", id_str(JsonJToken.Count - 1))
+                        getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.Count - 1)) - 1))
                     End If
                 End If
             Loop
@@ -1280,9 +1283,9 @@ Module MainTweet
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
-                        getDic("max_id") = id_str(JsonJToken.Count - 1)
+                        getDic("max_id") = CStr(CLng(id_str(JsonJToken.Count - 1)) - 1)
                     Else
-                        getDic.Add("max_id", id_str(JsonJToken.Count - 1))
+                        getDic.Add("max_id", CStr(CLng(id_str(JsonJToken.Count - 1)) - 1))
                     End If
                 End If
             Loop
@@ -1345,10 +1348,8 @@ Module MainTweet
                     Console.Write("返信を入力:")
                     ReplyStr = sr.ReadLine
                     ReplyStr = ShortURL(ReplyStr)
-                    ' The 140-character check counts only the typed text. The "@name " prefix is
-                    ' added afterwards. With a three-letter name and 140 typed characters, 145
-                    ' characters are posted.
-                    If (Trim(ReplyStr) <> "" And (ReplyStr.Length <= MAX_TWEET_COUNT)) Then
+                    ' The 140-character check counts the "@name " prefix as well as the typed text.
+                    If (Trim(ReplyStr) <> "" And (("@" + screen_name(i) + " " + ReplyStr).Length <= MAX_TWEET_COUNT)) Then
                         ' The id of the post on screen becomes in_reply_to_status_id.
                         PostTweet("@" + screen_name(i) + " " + ReplyStr, "", id(i))
                     Else

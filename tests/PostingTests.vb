@@ -84,6 +84,9 @@ Public Class PostingTests
             IO.File.WriteAllLines(file, {"one", "two"})
             Assert.Contains("行数の指定がテキストファイルの行数を超えています。", session.Run("/txt", "3", file))
             Assert.Contains("テキストファイルが見つかりません。", session.Run("/txt", "1", file + ".missing"))
+            Assert.Contains("テキストファイルが見つかりません。", session.Run("/txt"))
+            IO.File.WriteAllText(file, "")
+            Assert.Contains("行数の指定がテキストファイルの行数を超えています。", session.Run("/txt", "/rnd", file))
             Assert.Contains("引数の指定が間違っています。", session.Run("/txt", "x", file))
             Assert.Empty(Posted(session))
         End Using

@@ -16,7 +16,7 @@ Public Class ReadingTests
         Using session As New ConsoleSession(ConsoleSession.NewData(statuses))
             session.Start("/r")
             session.WaitFor("post #201#")
-            session.Type(String.Concat(Enumerable.Repeat(ConsoleSession.DOWN, 201)))
+            session.Type(String.Concat(Enumerable.Repeat(ConsoleSession.DOWN, 200)))
             session.WaitFor("post #1#")
             session.Type(ConsoleSession.ESC)
             session.Finish()
@@ -137,16 +137,19 @@ Public Class ReadingTests
 
     <Fact>
     Public Sub Delete_DThenY_DeletesThePostOnScreen()
-        Using session As New ConsoleSession(ConsoleSession.NewData("alice: keep old", "alice: remove me", "bob: other", "alice: keep new"))
-            session.Start("/d")
-            session.WaitFor("keep new")
-            session.Type(ConsoleSession.DOWN)
-            session.WaitFor("remove me")
-            session.Type("d")
-            session.WaitFor("Y or N :")
-            session.Type("y")
-            Assert.Contains("つぶやきを削除しました！", session.Finish())
-            Assert.Equal({"1", "3", "4"}, session.Statuses().Select(Function(s) CStr(s("id_str"))))
+        Using session As New ConsoleSession(ConsoleSession.NewData("alice: oldest", "alice: remove me", "bob: other", "alice: keep new"))
+            For Each remaining In {({"1", "3", "4"}), ({"3", "4"})}
+                session.Start("/d")
+                session.WaitFor("keep new")
+                session.Type(ConsoleSession.DOWN)
+                ' The second time the post on screen is the last one.
+                session.WaitFor(If(remaining.Length = 3, "remove me", "oldest"))
+                session.Type("d")
+                session.WaitFor("Y or N :")
+                session.Type("y")
+                Assert.Contains("つぶやきを削除しました！", session.Finish())
+                Assert.Equal(remaining, session.Statuses().Select(Function(s) CStr(s("id_str"))))
+            Next
         End Using
     End Sub
 

@@ -7,8 +7,10 @@ Public Class SearchMessageListTests
         Dim data = ConsoleSession.NewData("bob: b post", "alice: a post", "carol: c post")
         data("direct_messages") = JArray.Parse("[{'id_str':'11','text':'from bob','created_at':'Mon Dec 14 18:00:00 +0000 2026','sender_screen_name':'bob','recipient_screen_name':'alice'},
             {'id_str':'12','text':'to carol','created_at':'Mon Dec 14 18:05:00 +0000 2026','sender_screen_name':'alice','recipient_screen_name':'carol'}]")
+        ' Two of my lists are named friends; the list readers read the first.
         data("lists") = JArray.Parse("[{'id_str':'21','owner':'alice','name':'friends','description':'close ones','members':['bob','carol']},
-            {'id_str':'22','owner':'bob','name':'others','description':'not mine','members':['alice']}]")
+            {'id_str':'22','owner':'bob','name':'others','description':'not mine','members':['alice']},
+            {'id_str':'23','owner':'alice','name':'friends','description':'same name','members':['alice']}]")
         Return data
     End Function
 
@@ -18,6 +20,11 @@ Public Class SearchMessageListTests
             Dim output = session.ReadOneByOne("/s red apple", "red apple juice")
             Assert.DoesNotContain("green apple", output)
             Assert.DoesNotContain("red car", output)
+            ' Past the only result the search ends; it does not fetch that result again.
+            session.Start("/s", "juice")
+            session.WaitFor("red apple juice")
+            session.Type(ConsoleSession.DOWN)
+            Assert.Single(RegularExpressions.Regex.Matches(session.Finish(), "red apple juice"))
         End Using
     End Sub
 
