@@ -519,7 +519,7 @@ Module MainTweet
     ''' </summary>
     Private Function ReadHomeTLTweet() As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -537,19 +537,19 @@ Module MainTweet
                 ' same value as the error path. Returning here also keeps the ReDim below from
                 ' getting a bound of -1.
                 If JsonJToken.Count = 0 Then Exit Function
-                ReDim user_id(JsonJToken.Count - 1)
+                ReDim screen_name(JsonJToken.Count - 1)
                 ReDim id_str(JsonJToken.Count - 1)
                 ReDim created_at(JsonJToken.Count - 1)
                 ReDim text(JsonJToken.Count - 1)
                 For i = 0 To JsonJToken.Count - 1
-                    user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                    screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                     id_str(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))
                     created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                     text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
                 Next
                 ' ShowConsoleFromJson returns True only after the user has stepped past the last
                 ' post, and False on Escape. True means "fetch the next page".
-                If Not (ShowConsoleFromJson(user_id, created_at, text, id_str)) Then
+                If Not (ShowConsoleFromJson(screen_name, created_at, text, id_str)) Then
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
@@ -576,7 +576,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function ReadUserTweet(ByVal UserName As String) As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -594,17 +594,17 @@ Module MainTweet
                 JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/user_timeline.json", getDic)
                 JsonJToken = JToken.Parse(JsonString)
                 If JsonJToken.Count = 0 Then Exit Function
-                ReDim user_id(JsonJToken.Count - 1)
+                ReDim screen_name(JsonJToken.Count - 1)
                 ReDim id_str(JsonJToken.Count - 1)
                 ReDim created_at(JsonJToken.Count - 1)
                 ReDim text(JsonJToken.Count - 1)
                 For i = 0 To JsonJToken.Count - 1
-                    user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                    screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                     id_str(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))
                     created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                     text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
                 Next
-                If Not (ShowConsoleFromJson(user_id, created_at, text, id_str)) Then
+                If Not (ShowConsoleFromJson(screen_name, created_at, text, id_str)) Then
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
@@ -628,7 +628,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function ReadMentionsTweet() As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -641,17 +641,17 @@ Module MainTweet
                 JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/mentions_timeline.json", getDic)
                 JsonJToken = JToken.Parse(JsonString)
                 If JsonJToken.Count = 0 Then Exit Function
-                ReDim user_id(JsonJToken.Count - 1)
+                ReDim screen_name(JsonJToken.Count - 1)
                 ReDim id_str(JsonJToken.Count - 1)
                 ReDim created_at(JsonJToken.Count - 1)
                 ReDim text(JsonJToken.Count - 1)
                 For i = 0 To JsonJToken.Count - 1
-                    user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                    screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                     id_str(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))
                     created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                     text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
                 Next
-                If Not (ShowConsoleFromJson(user_id, created_at, text, id_str)) Then
+                If Not (ShowConsoleFromJson(screen_name, created_at, text, id_str)) Then
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
@@ -675,7 +675,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function ReadRetweetOfMe() As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -689,17 +689,17 @@ Module MainTweet
                 JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/retweets_of_me.json", getDic)
                 JsonJToken = JToken.Parse(JsonString)
                 If JsonJToken.Count = 0 Then Exit Function
-                ReDim user_id(JsonJToken.Count - 1)
+                ReDim screen_name(JsonJToken.Count - 1)
                 ReDim id_str(JsonJToken.Count - 1)
                 ReDim created_at(JsonJToken.Count - 1)
                 ReDim text(JsonJToken.Count - 1)
                 For i = 0 To JsonJToken.Count - 1
-                    user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                    screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                     id_str(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))
                     created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                     text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
                 Next
-                If Not (ShowConsoleFromJson(user_id, created_at, text, id_str)) Then
+                If Not (ShowConsoleFromJson(screen_name, created_at, text, id_str)) Then
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
@@ -724,7 +724,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function ReadDeleteTweet(ByVal TweetCnt As Integer) As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -742,12 +742,12 @@ Module MainTweet
             JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/user_timeline.json", getDic)
             JsonJToken = JToken.Parse(JsonString)
             If JsonJToken.Count = 0 Then Exit Function
-            ReDim user_id(JsonJToken.Count - 1)
+            ReDim screen_name(JsonJToken.Count - 1)
             ReDim id_str(JsonJToken.Count - 1)
             ReDim created_at(JsonJToken.Count - 1)
             ReDim text(JsonJToken.Count - 1)
             For i = 0 To JsonJToken.Count - 1
-                user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                 id_str(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))
                 created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                 text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
@@ -759,7 +759,7 @@ Module MainTweet
             i = 0
             dtime = TweetTimeParseExact(created_at(i))
             text(i) = ltgtEncode(text(i))
-            Console.WriteLine(user_id(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
+            Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
             Console.WriteLine(text(i) + vbNewLine)
             Do While i < JsonJToken.Count
                 cKey = Console.ReadKey(True)
@@ -770,7 +770,7 @@ Module MainTweet
                         i += 1
                         dtime = TweetTimeParseExact(created_at(i))
                         text(i) = ltgtEncode(text(i))
-                        Console.WriteLine(user_id(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
+                        Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                         Console.WriteLine(text(i) + vbNewLine)
                     ' Both Y and N end the selection, so D can be used only once per /d.
                     Case ConsoleKey.D
@@ -804,7 +804,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function SearchTweet(ByVal KeyWord As String) As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -822,12 +822,12 @@ Module MainTweet
                 ' Search results are wrapped in a "statuses" array, unlike the timeline responses,
                 ' which are plain arrays.
                 If JsonJToken.SelectToken("statuses").Count = 0 Then Exit Function
-                ReDim user_id(JsonJToken.SelectToken("statuses").Count - 1)
+                ReDim screen_name(JsonJToken.SelectToken("statuses").Count - 1)
                 ReDim id_str(JsonJToken.SelectToken("statuses").Count - 1)
                 ReDim created_at(JsonJToken.SelectToken("statuses").Count - 1)
                 ReDim text(JsonJToken.SelectToken("statuses").Count - 1)
                 For i = 0 To JsonJToken.SelectToken("statuses").Count - 1
-                    user_id(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].user.screen_name"))
+                    screen_name(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].user.screen_name"))
                     id_str(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].id_str"))
                     created_at(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].created_at"))
                     text(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].text"))
@@ -839,7 +839,7 @@ Module MainTweet
                 i = 0
                 dtime = TweetTimeParseExact(created_at(i))
                 text(i) = ltgtEncode(text(i))
-                Console.WriteLine(user_id(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
+                Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                 Console.WriteLine(text(i) + vbNewLine)
                 ' Keys are read until the user steps past the last post on this page; the next
                 ' page is fetched only then.
@@ -851,7 +851,7 @@ Module MainTweet
                             i += 1
                             dtime = TweetTimeParseExact(created_at(i))
                             text(i) = ltgtEncode(text(i))
-                            Console.WriteLine(user_id(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
+                            Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                             Console.WriteLine(text(i) + vbNewLine)
                         Case ConsoleKey.L
                             AccessURL(text(i))
@@ -884,22 +884,22 @@ Module MainTweet
         Dim JsonString As String
         Dim text() As String
         Dim created_at() As String
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim JsonJToken As JToken
         Try
             getDic.Add("count", TweetCnt)
             JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/home_timeline.json", getDic)
             JsonJToken = JToken.Parse(JsonString)
             If JsonJToken.Count = 0 Then Exit Function
-            ReDim user_id(JsonJToken.Count - 1)
+            ReDim screen_name(JsonJToken.Count - 1)
             ReDim created_at(JsonJToken.Count - 1)
             ReDim text(JsonJToken.Count - 1)
             For i = 0 To JsonJToken.Count - 1
-                user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                 created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                 text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
             Next
-            ShowConsoleAllFromJson(user_id, created_at, text)
+            ShowConsoleAllFromJson(screen_name, created_at, text)
             Return True
         Catch ex As WebException
             Console.WriteLine(ex.Message)
@@ -917,7 +917,7 @@ Module MainTweet
         Dim JsonString As String
         Dim text() As String
         Dim created_at() As String
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim JsonJToken As JToken
         Try
             getDic.Add("count", TweetCnt)
@@ -927,15 +927,15 @@ Module MainTweet
             JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/user_timeline.json", getDic)
             JsonJToken = JToken.Parse(JsonString)
             If JsonJToken.Count = 0 Then Exit Function
-            ReDim user_id(JsonJToken.Count - 1)
+            ReDim screen_name(JsonJToken.Count - 1)
             ReDim created_at(JsonJToken.Count - 1)
             ReDim text(JsonJToken.Count - 1)
             For i = 0 To JsonJToken.Count - 1
-                user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                 created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                 text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
             Next
-            ShowConsoleAllFromJson(user_id, created_at, text)
+            ShowConsoleAllFromJson(screen_name, created_at, text)
             Return True
         Catch ex As WebException
             Console.WriteLine(ex.Message)
@@ -953,7 +953,7 @@ Module MainTweet
         Dim JsonString As String
         Dim text() As String
         Dim created_at() As String
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim JsonJToken As JToken
         Try
             ' The same 200 as TWITTER_READ_LIMIT, written as a string literal.
@@ -961,15 +961,15 @@ Module MainTweet
             JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/mentions_timeline.json", getDic)
             JsonJToken = JToken.Parse(JsonString)
             If JsonJToken.Count = 0 Then Exit Function
-            ReDim user_id(JsonJToken.Count - 1)
+            ReDim screen_name(JsonJToken.Count - 1)
             ReDim created_at(JsonJToken.Count - 1)
             ReDim text(JsonJToken.Count - 1)
             For i = 0 To JsonJToken.Count - 1
-                user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                 created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                 text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
             Next
-            ShowConsoleAllFromJson(user_id, created_at, text)
+            ShowConsoleAllFromJson(screen_name, created_at, text)
             Return True
         Catch ex As WebException
             Console.WriteLine(ex.Message)
@@ -985,7 +985,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function SearchALLTweet(ByVal KeyWord As String) As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -999,12 +999,12 @@ Module MainTweet
             JsonJToken = JToken.Parse(JsonString)
 
             If JsonJToken.SelectToken("statuses").Count = 0 Then Exit Function
-            ReDim user_id(JsonJToken.SelectToken("statuses").Count - 1)
+            ReDim screen_name(JsonJToken.SelectToken("statuses").Count - 1)
             ReDim id_str(JsonJToken.SelectToken("statuses").Count - 1)
             ReDim created_at(JsonJToken.SelectToken("statuses").Count - 1)
             ReDim text(JsonJToken.SelectToken("statuses").Count - 1)
             For i = 0 To JsonJToken.SelectToken("statuses").Count - 1
-                user_id(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].user.screen_name"))
+                screen_name(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].user.screen_name"))
                 id_str(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].id_str"))
                 created_at(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].created_at"))
                 text(i) = CStr(JsonJToken.SelectToken("statuses[" + CStr(i) + "].text"))
@@ -1013,7 +1013,7 @@ Module MainTweet
             For i = 0 To JsonJToken.SelectToken("statuses").Count - 1
                 dtime = TweetTimeParseExact(created_at(i))
                 text(i) = ltgtEncode(text(i))
-                Console.WriteLine(user_id(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
+                Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                 Console.WriteLine(text(i) + vbNewLine)
             Next
             Return True
@@ -1030,7 +1030,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function ReadListName() As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim full_name() As String
+        Dim list_name() As String
         Dim member_count() As String
         Dim description() As String
         Dim JsonString As String
@@ -1041,16 +1041,16 @@ Module MainTweet
             JsonString = auth.TweetGet("http://api.twitter.com/1.1/lists/list.json", getDic)
             JsonJToken = JToken.Parse(JsonString)
             If JsonJToken.Count = 0 Then Exit Function
-            ReDim full_name(JsonJToken.Count - 1)
+            ReDim list_name(JsonJToken.Count - 1)
             ReDim member_count(JsonJToken.Count - 1)
             ReDim description(JsonJToken.Count - 1)
             For i = 0 To JsonJToken.Count - 1
-                full_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].name"))
+                list_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].name"))
                 member_count(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].member_count"))
                 description(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].description"))
             Next
             For i = 0 To JsonJToken.Count - 1
-                Console.WriteLine("リスト名:{0}", full_name(i))
+                Console.WriteLine("リスト名:{0}", list_name(i))
                 Console.WriteLine("説明:{0} 登録人数:{1}" + vbNewLine, description(i), member_count(i))
             Next
             Return True
@@ -1068,7 +1068,7 @@ Module MainTweet
     ''' <remarks></remarks>
     Private Function ReadListTL(ByVal ListName As String) As Boolean
         Dim getDic As New Dictionary(Of String, String)
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim id_str() As String
         Dim created_at() As String
         Dim text() As String
@@ -1096,17 +1096,17 @@ Module MainTweet
                 JsonString = auth.TweetGet("https://api.twitter.com/1.1/lists/statuses.json", getDic)
                 JsonJToken = JToken.Parse(JsonString)
                 If JsonJToken.Count = 0 Then Exit Function
-                ReDim user_id(JsonJToken.Count - 1)
+                ReDim screen_name(JsonJToken.Count - 1)
                 ReDim id_str(JsonJToken.Count - 1)
                 ReDim created_at(JsonJToken.Count - 1)
                 ReDim text(JsonJToken.Count - 1)
                 For i = 0 To JsonJToken.Count - 1
-                    user_id(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                    screen_name(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                     id_str(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].id_str"))
                     created_at(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].created_at"))
                     text(i) = CStr(JsonJToken.SelectToken("[" + CStr(i) + "].text"))
                 Next
-                If Not (ShowConsoleFromJson(user_id, created_at, text, id_str)) Then
+                If Not (ShowConsoleFromJson(screen_name, created_at, text, id_str)) Then
                     Exit Do
                 Else
                     If getDic.ContainsKey("max_id") Then
@@ -1132,7 +1132,7 @@ Module MainTweet
     Private Function ReadALLListTL(ByVal ListName As String) As Boolean
         Dim getDic As New Dictionary(Of String, String)
         Dim JsonString As String
-        Dim user_id() As String
+        Dim screen_name() As String
         Dim text() As String
         Dim created_at() As String
         Dim JsonJToken As JToken
@@ -1157,15 +1157,15 @@ Module MainTweet
             JsonString = auth.TweetGet("https://api.twitter.com/1.1/lists/statuses.json", getDic)
             JsonAllJToken = JToken.Parse(JsonString)
             If JsonAllJToken.Count = 0 Then Exit Function
-            ReDim user_id(JsonAllJToken.Count - 1)
+            ReDim screen_name(JsonAllJToken.Count - 1)
             ReDim created_at(JsonAllJToken.Count - 1)
             ReDim text(JsonAllJToken.Count - 1)
             For i = 0 To JsonAllJToken.Count - 1
-                user_id(i) = CStr(JsonAllJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
+                screen_name(i) = CStr(JsonAllJToken.SelectToken("[" + CStr(i) + "].user.screen_name"))
                 created_at(i) = CStr(JsonAllJToken.SelectToken("[" + CStr(i) + "].created_at"))
                 text(i) = CStr(JsonAllJToken.SelectToken("[" + CStr(i) + "].text"))
             Next
-            ShowConsoleAllFromJson(user_id, created_at, text)
+            ShowConsoleAllFromJson(screen_name, created_at, text)
             Return True
         Catch ex As WebException
             Console.WriteLine(ex.Message)
