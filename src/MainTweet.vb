@@ -35,7 +35,7 @@ Module MainTweet
     Private Const TWITTER_READ_SEARCH As String = "/s"                              '検索した結果表示されたつぶやきを読み出します。
     Private Const TWITTER_READ_ALL_SEARCH As String = "/sa"                         '検索した結果表示されたつぶやきを一気に読み出します。
     Private Const TWITTER_TWEET_BY_TEXTFILE As String = "/txt"                      'テキストファイルの内容をつぶやきます。
-    Private Const TWITTER_CHANGE_PASSWORD As String = "/c"                          'ユーザを再設定します。
+    Private Const TWITTER_CHANGE_USER As String = "/c"                              'ユーザを再設定します。
     Private Const TWITTER_READ_USERNAME As String = "/u"                            '現在設定されているユーザー名を表示します。
     ''' <summary>
     ''' Shows the user's own recent posts one by one. The one on screen is deleted with D after a Y
@@ -242,8 +242,8 @@ Module MainTweet
             Case TWITTER_RECEIPT_DIRECT_MESSAGE
                 ReadDirectMessage()
             Case TWITTER_SEND_DIRECT_MESSAGE
-                SendDirectMessage()
-            Case TWITTER_CHANGE_PASSWORD
+                ReadSentDirectMessage()
+            Case TWITTER_CHANGE_USER
                 SaveSettings()
             Case TWITTER_READ_USERNAME
                 Console.WriteLine("現在のユーザ名:{0}", My.Settings.ScreenName)
@@ -313,7 +313,7 @@ Module MainTweet
         Console.WriteLine("{0} [リスト名] 指定したリスト名に登録しているユーザのつぶやき最新200件を一気に読みだします。" + vbNewLine, TWITTER_READ_ALL_LIST)
         Console.WriteLine("{0} [ユーザ名] [リスト名] 指定したユーザを指定したリスト名に登録します。" + vbNewLine, TWITTER_POST_LIST)
         Console.WriteLine("[その他機能]")
-        Console.WriteLine("{0} ユーザを変更することができます。" + vbNewLine, TWITTER_CHANGE_PASSWORD)
+        Console.WriteLine("{0} ユーザを変更することができます。" + vbNewLine, TWITTER_CHANGE_USER)
         Console.WriteLine("{0} 現在、設定されているユーザを確認することができます。" + vbNewLine, TWITTER_READ_USERNAME)
         Console.WriteLine("{0} 画面表示をクリアすることができます。" + vbNewLine, TWITTER_CONSOLE_CLEAR)
         Console.WriteLine("{0} 対話モードを終了します。" + vbNewLine, TWITTER_EXIT)
@@ -758,7 +758,7 @@ Module MainTweet
             Console.WriteLine("Escのキーを押すとつぶやきの読み込みを中止します。" + vbNewLine)
             i = 0
             dtime = TweetTimeParseExact(created_at(i))
-            text(i) = ltgtEncode(text(i))
+            text(i) = ltgtDecode(text(i))
             Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
             Console.WriteLine(text(i) + vbNewLine)
             Do While i < JsonJToken.Count
@@ -769,7 +769,7 @@ Module MainTweet
                         If i = JsonJToken.Count - 1 Then Exit Do
                         i += 1
                         dtime = TweetTimeParseExact(created_at(i))
-                        text(i) = ltgtEncode(text(i))
+                        text(i) = ltgtDecode(text(i))
                         Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                         Console.WriteLine(text(i) + vbNewLine)
                     ' Both Y and N end the selection, so D can be used only once per /d.
@@ -838,7 +838,7 @@ Module MainTweet
 
                 i = 0
                 dtime = TweetTimeParseExact(created_at(i))
-                text(i) = ltgtEncode(text(i))
+                text(i) = ltgtDecode(text(i))
                 Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                 Console.WriteLine(text(i) + vbNewLine)
                 ' Keys are read until the user steps past the last post on this page; the next
@@ -850,7 +850,7 @@ Module MainTweet
                             If i = JsonJToken.SelectToken("statuses").Count - 1 Then Exit While
                             i += 1
                             dtime = TweetTimeParseExact(created_at(i))
-                            text(i) = ltgtEncode(text(i))
+                            text(i) = ltgtDecode(text(i))
                             Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                             Console.WriteLine(text(i) + vbNewLine)
                         Case ConsoleKey.L
@@ -1012,7 +1012,7 @@ Module MainTweet
 
             For i = 0 To JsonJToken.SelectToken("statuses").Count - 1
                 dtime = TweetTimeParseExact(created_at(i))
-                text(i) = ltgtEncode(text(i))
+                text(i) = ltgtDecode(text(i))
                 Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                 Console.WriteLine(text(i) + vbNewLine)
             Next
@@ -1204,7 +1204,7 @@ Module MainTweet
     ''' ダイレクトメッセージの送信分を出す
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function SendDirectMessage() As Boolean
+    Private Function ReadSentDirectMessage() As Boolean
         Dim getDic As New Dictionary(Of String, String)
         Dim id_str() As String
         Dim text() As String
@@ -1322,7 +1322,7 @@ Module MainTweet
         ' equal length; every caller returns early on an empty page.
         dtime = TweetTimeParseExact(created_at(i))
         ' Decoding is stored back into text(i). A later L press therefore scans the decoded text.
-        text(i) = ltgtEncode(text(i))
+        text(i) = ltgtDecode(text(i))
         Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
         Console.WriteLine(text(i) + vbNewLine)
         ' The loop runs until i equals the number of posts. Stepping past the last post ends it
@@ -1336,7 +1336,7 @@ Module MainTweet
                     ' arrays. The loop condition then ends the loop.
                     If Not (i = screen_name.Count) Then
                         dtime = TweetTimeParseExact(created_at(i))
-                        text(i) = ltgtEncode(text(i))
+                        text(i) = ltgtDecode(text(i))
                         Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
                         Console.WriteLine(text(i) + vbNewLine)
                     End If
@@ -1382,7 +1382,7 @@ Module MainTweet
         ' All posts are printed at once; no keys are read.
         For i = 0 To screen_name.Count - 1
             dtime = TweetTimeParseExact(created_at(i))
-            text(i) = ltgtEncode(text(i))
+            text(i) = ltgtDecode(text(i))
             Console.WriteLine(screen_name(i) + ":" + dtime.ToString("yyyy年M月d日(ddd)H時m分"))
             Console.WriteLine(text(i) + vbNewLine)
         Next
@@ -1410,7 +1410,7 @@ Module MainTweet
         Dim rep As String
         Dim re As Regex
         Dim m As MatchCollection
-        Dim NodeList As XmlNodeList
+        Dim ShortUrlList As XmlNodeList
         Dim keyList As XmlNodeList
         Dim i As Integer
         Dim c As Integer
@@ -1447,15 +1447,15 @@ Module MainTweet
                 ' Short URLs and their long keys are paired by position. Entry c of nodeKey is
                 ' replaced by entry c of shortUrl, so both node lists must come back in the same
                 ' order and with the same count.
-                NodeList = xdc.SelectNodes("//results/nodeKeyVal/shortUrl")
+                ShortUrlList = xdc.SelectNodes("//results/nodeKeyVal/shortUrl")
                 keyList = xdc.SelectNodes("//results/nodeKeyVal/nodeKey")
 
-                If NodeList.Count <> 0 Then
-                    For c = 0 To NodeList.Count - 1
+                If ShortUrlList.Count <> 0 Then
+                    For c = 0 To ShortUrlList.Count - 1
                         ' String.Replace replaces every occurrence. If one link is a prefix of
                         ' another link in the same message, replacing the shorter one also changes
                         ' the start of the longer one.
-                        url = url.Replace(keyList(c).InnerText, NodeList(c).InnerText)
+                        url = url.Replace(keyList(c).InnerText, ShortUrlList(c).InnerText)
                     Next
                     Return (url)
                 End If
@@ -1483,7 +1483,7 @@ Module MainTweet
         Next
     End Sub
 
-    Private Function ltgtEncode(ByVal EncodeMessage As String) As String
+    Private Function ltgtDecode(ByVal EncodeMessage As String) As String
         Dim EncodeStr As String
         EncodeStr = EncodeMessage
         ' Only "&lt;" and "&gt;" are turned back. "&amp;" and any other entity stay as received.
@@ -1493,11 +1493,11 @@ Module MainTweet
     End Function
 
     Private Sub PostList(ByVal UserName As String, ByVal ListName As String)
-        Dim getDic As New Dictionary(Of String, String)
+        Dim postDic As New Dictionary(Of String, String)
         Try
-            getDic.Add("list_id", ListName)
-            getDic.Add("id", UserName)
-            auth.TweetPost(String.Format("http://api.twitter.com/1/{0}/team/members.xml", My.Settings.ScreenName), getDic)
+            postDic.Add("list_id", ListName)
+            postDic.Add("id", UserName)
+            auth.TweetPost(String.Format("http://api.twitter.com/1/{0}/team/members.xml", My.Settings.ScreenName), postDic)
             Console.WriteLine("リスト:{0}に登録しました!", ListName)
             Threading.Thread.Sleep(1000)
         Catch ex As WebException
