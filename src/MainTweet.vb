@@ -264,7 +264,7 @@ Module MainTweet
                 End If
             Case TWITTER_CONSOLE_CLEAR
                 Console.Clear()
-            Case "?"
+            Case TWITTER_HELP
                 ShowHelp()
             Case TWITTER_EXIT
                 Exit Sub
@@ -956,8 +956,7 @@ Module MainTweet
         Dim screen_name() As String
         Dim JsonJToken As JToken
         Try
-            ' The same 200 as TWITTER_READ_LIMIT, written as a string literal.
-            getDic.Add("count", "200")
+            getDic.Add("count", TWITTER_READ_LIMIT)
             JsonString = auth.TweetGet("https://api.twitter.com/1.1/statuses/mentions_timeline.json", getDic)
             JsonJToken = JToken.Parse(JsonString)
             If JsonJToken.Count = 0 Then Exit Function
