@@ -733,7 +733,6 @@ Module MainTweet
         Dim JsonJToken As JToken
         Dim dtime As Date
         Dim i As Integer
-        Dim docAll As New XmlDocument()
         Try
             ' This is a single request with no paging. Only the posts in this one response can be
             ' chosen for deletion.
@@ -1405,7 +1404,6 @@ Module MainTweet
     Private Function ShortURL(ByVal mes As String) As String
         Dim ShortenDic As New Dictionary(Of String, String)
         Dim xdc As New XmlDocument
-        Dim url As String
         Dim rep As String
         Dim re As Regex
         Dim m As MatchCollection
@@ -1414,16 +1412,14 @@ Module MainTweet
         Dim i As Integer
         Dim c As Integer
 
-        ' Starts from the message as given. The text is returned unchanged when it has no link or
-        ' no short URLs come back.
-        url = mes
+        ' The message is returned unchanged when it has no link or no short URLs come back.
 
         Try
             ' In .NET, \w also matches Unicode letters. Japanese text written directly after a
             ' link, with no space, becomes part of the matched URL. AccessURL uses the same
             ' pattern.
             re = New Regex("((http|https)://[\w\d/%#$&?()~_.=+-]+)")
-            m = re.Matches(url)
+            m = re.Matches(mes)
             If m.Count <> 0 Then
 
                 ShortenDic.Add("version", "2.0.1")
@@ -1454,14 +1450,14 @@ Module MainTweet
                         ' String.Replace replaces every occurrence. If one link is a prefix of
                         ' another link in the same message, replacing the shorter one also changes
                         ' the start of the longer one.
-                        url = url.Replace(keyList(c).InnerText, ShortUrlList(c).InnerText)
+                        mes = mes.Replace(keyList(c).InnerText, ShortUrlList(c).InnerText)
                     Next
-                    Return (url)
+                    Return (mes)
                 End If
             End If
         Catch ex As Exception
         End Try
-        Return (url)
+        Return (mes)
     End Function
 
     ''' <summary>
@@ -1478,17 +1474,13 @@ Module MainTweet
         For i = 0 To m.Count - 1
             ' Each matched URL is handed to Process.Start separately, so every link opens in its
             ' own browser tab or window.
-            Process.Start(New ProcessStartInfo(m(i).Value.ToString) With {.UseShellExecute = True})
+            Process.Start(New ProcessStartInfo(m(i).Value) With {.UseShellExecute = True})
         Next
     End Sub
 
-    Private Function ltgtDecode(ByVal EncodeMessage As String) As String
-        Dim EncodeStr As String
-        EncodeStr = EncodeMessage
+    Private Function ltgtDecode(ByVal EncodedMessage As String) As String
         ' Only "&lt;" and "&gt;" are turned back. "&amp;" and any other entity stay as received.
-        EncodeStr = EncodeStr.Replace("&lt;", "<")
-        EncodeStr = EncodeStr.Replace("&gt;", ">")
-        Return (EncodeStr)
+        Return EncodedMessage.Replace("&lt;", "<").Replace("&gt;", ">")
     End Function
 
     Private Sub PostList(ByVal UserName As String, ByVal ListName As String)
